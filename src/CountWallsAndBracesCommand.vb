@@ -1,0 +1,35 @@
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+Imports Autodesk.Revit.Attributes
+Imports System.Runtime.InteropServices
+
+''' <summary>
+''' This command has no transaction attribute. It returns Succeeded whatever the two helpers return.
+''' </summary>
+Public Class CountWallsAndBracesCommand
+    Implements IExternalCommand
+
+    Public Function Execute(ByVal commandData As Autodesk.Revit.UI.ExternalCommandData, _
+                                ByRef message As String, _
+                                ByVal elements As Autodesk.Revit.DB.ElementSet) _
+                            As Autodesk.Revit.UI.Result Implements Autodesk.Revit.UI.IExternalCommand.Execute
+
+
+        CountWalls(commandData.Application.ActiveUIDocument)
+        CountBeamsAndBraces(commandData.Application.ActiveUIDocument)
+
+        Return Result.Succeeded
+
+    End Function
+
+    Private Function CountWalls(ByVal m_revit As UIDocument) As Boolean
+
+        Return True
+    End Function
+
+    Private Function CountBeamsAndBraces(ByVal m_revit As UIDocument) As Boolean
+
+
+        Return True
+    End Function
+End Class
