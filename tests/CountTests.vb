@@ -4,7 +4,7 @@ Public Class CountTests
     Public Sub CountsWallsBeamsAndBracesButNotColumns()
         Dim screen As New StringWriter, console As TextWriter = System.Console.Out
         System.Console.SetOut(screen)
-        Dim result As Result = RevitHost.Run("WeldeLio.addin", "Count Walls and Braces", RevitHost.SampleProject())
+        Dim result As Result = RevitHost.Run(AddIn, "Count Walls and Braces", RevitHost.SampleProject())
         System.Console.SetOut(console)
         Assert.Equal(Result.Succeeded, result)
         Assert.Contains("Count Walls: Walls: 2", screen.ToString())

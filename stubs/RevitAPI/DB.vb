@@ -143,11 +143,6 @@ End Class
 
 Public Class WallType
     Inherits HostObjAttributes
-    Public ReadOnly Property Width As Double
-        Get
-            Return GetCompoundStructure().GetWidth()
-        End Get
-    End Property
 End Class
 
 Public Class FloorType
@@ -217,7 +212,7 @@ Public Class Wall
     End Property
     Public ReadOnly Property Width As Double
         Get
-            Return WallType.Width
+            Return WallType.GetCompoundStructure().GetWidth()
         End Get
     End Property
     Public Shared Function Create(document As Document, curve As Curve, wallTypeId As ElementId, levelId As ElementId, height As Double, offset As Double, flip As Boolean, structural As Boolean) As Wall
@@ -260,10 +255,7 @@ End Class
 
 Public Class LocationPoint
     Inherits Location
-    Public ReadOnly Point As XYZ
-    Public Sub New(point As XYZ)
-        Me.Point = point
-    End Sub
+    Public Point As XYZ
 End Class
 
 Public Class LocationCurve
@@ -491,12 +483,12 @@ End Class
 
 ' Only the force format is kept: kips in an imperial project, kilonewtons in a metric one.
 Public Class Units
-    Private mSystem As UnitSystem
+    Private mForce As DisplayUnitType
     Public Sub New(system As UnitSystem)
-        mSystem = system
+        mForce = If(system = UnitSystem.Imperial, DisplayUnitType.DUT_KIPS, DisplayUnitType.DUT_KILONEWTONS)
     End Sub
     Public Function GetFormatOptions(unitType As UnitType) As FormatOptions
-        Return New FormatOptions With {.DisplayUnits = If(mSystem = UnitSystem.Imperial, DisplayUnitType.DUT_KIPS, DisplayUnitType.DUT_KILONEWTONS)}
+        Return New FormatOptions With {.DisplayUnits = mForce}
     End Function
 End Class
 
@@ -526,7 +518,7 @@ Public Class Document
         Return mDoc.Add(New DB.FamilyInstance(symbol, level, structuralType, New DB.LocationCurve(curve)))
     End Function
     Public Function NewFamilyInstance(location As DB.XYZ, symbol As DB.FamilySymbol, level As DB.Level, structuralType As DB.Structure.StructuralType) As DB.FamilyInstance
-        Return mDoc.Add(New DB.FamilyInstance(symbol, level, structuralType, New DB.LocationPoint(location)))
+        Return mDoc.Add(New DB.FamilyInstance(symbol, level, structuralType, New DB.LocationPoint With {.Point = location}))
     End Function
     Public Function NewFloor(profile As DB.CurveArray, floorType As DB.FloorType, level As DB.Level, structural As Boolean) As DB.Floor
         Dim f As New DB.Floor With {.mTypeId = floorType.Id, .LevelId = level.Id}

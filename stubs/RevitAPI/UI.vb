@@ -43,35 +43,15 @@ Public Class LoadCombination
     End Function
 End Class
 
-' The first point is a point load's Point or a line load's StartPoint, the second its EndPoint.
 Public Class LoadBase
     Inherits Element
-    Public LoadCaseId As ElementId, ForceVector1 As XYZ
+    Public LoadCaseId As ElementId, Point, StartPoint, EndPoint, ForceVector, ForceVector1 As XYZ
+    ' A point load takes one point, a line load its two ends, an area load its corners.
     Public Shared Function Create(Of T As {LoadBase, New})(document As Document, points As XYZ(), force As XYZ, loadCaseId As ElementId) As T
-        Dim load As New T With {.ForceVector1 = force, .LoadCaseId = loadCaseId}
+        Dim load As New T With {.LoadCaseId = loadCaseId, .ForceVector = force, .ForceVector1 = force, .Point = points(0), .StartPoint = points(0), .EndPoint = points(1 Mod points.Length)}
         load.mPoints.AddRange(points)
         Return document.Add(load)
     End Function
-    Public ReadOnly Property Point As XYZ
-        Get
-            Return mPoints(0)
-        End Get
-    End Property
-    Public ReadOnly Property StartPoint As XYZ
-        Get
-            Return mPoints(0)
-        End Get
-    End Property
-    Public ReadOnly Property EndPoint As XYZ
-        Get
-            Return mPoints(1)
-        End Get
-    End Property
-    Public ReadOnly Property ForceVector As XYZ
-        Get
-            Return ForceVector1
-        End Get
-    End Property
 End Class
 
 Public Class PointLoad
@@ -115,17 +95,13 @@ End Enum
 
 Public Class TransactionAttribute
     Inherits Attribute
-    Public ReadOnly Mode As TransactionMode
     Public Sub New(mode As TransactionMode)
-        Me.Mode = mode
     End Sub
 End Class
 
 Public Class RegenerationAttribute
     Inherits Attribute
-    Public ReadOnly [Option] As RegenerationOption
     Public Sub New([option] As RegenerationOption)
-        Me.Option = [option]
     End Sub
 End Class
 End Namespace

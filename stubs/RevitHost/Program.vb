@@ -16,13 +16,14 @@ Public Module Program
     ' 2 levels, 2 grids, 2 columns, a straight and a curved beam, a brace, 2 walls, a floor, a
     ' footing and three loads; forces shown in kips; the straight beam and the brace selected.
     Public Function SampleProject() As UIApplication
-        Dim doc As New Document(Path.Combine(Path.GetTempPath(), "Sample.rvt"), "Sample")
-        Dim t As New Transaction(doc, "Sample project")
+        Dim doc As New Document(Path.Combine(Path.GetTempPath(), "Sample.rvt"), "Sample"), t As New Transaction(doc, "Sample project")
+        Dim P As Func(Of Double, Double, Double, XYZ) = Function(x, y, z) New XYZ(x, y, z)
+        Dim L As Func(Of XYZ, XYZ, Line) = AddressOf Line.CreateBound
         t.Start()
         Dim level1 As Level = Level.Create(doc, 0), level2 As Level = Level.Create(doc, 12)
         level1.Name = "Level 1" : level2.Name = "Level 2"
-        Grid.Create(doc, Line.CreateBound(New XYZ(0, -5, 0), New XYZ(0, 35, 0))).Name = "A"
-        Grid.Create(doc, Line.CreateBound(New XYZ(-5, 0, 0), New XYZ(35, 0, 0))).Name = "1"
+        Grid.Create(doc, L(P(0, -5, 0), P(0, 35, 0))).Name = "A"
+        Grid.Create(doc, L(P(-5, 0, 0), P(35, 0, 0))).Name = "1"
         Dim concrete As ElementId = Material.Create(doc, "Concrete 4000"), steel As ElementId = Material.Create(doc, "Steel A992")
         CType(doc.GetElement(concrete), Material).MaterialClass = "Concrete"
         CType(doc.GetElement(steel), Material).MaterialClass = "Steel"
@@ -33,25 +34,24 @@ Public Module Program
         column.AddParameter("b", 1.5) : column.AddParameter("h", 1.5)
         Dim beam As FamilySymbol = FamilySymbol.Create(doc, "W-Wide Flange", "W12X26", BuiltInCategory.OST_StructuralFraming, steel)
         Dim footing As FamilySymbol = FamilySymbol.Create(doc, "Footing-Rectangular", "72x48x18", BuiltInCategory.OST_StructuralFoundation, concrete)
-        doc.Create.NewFamilyInstance(Line.CreateBound(New XYZ(0, 0, 0), New XYZ(0, 0, 12)), column, level1, StructuralType.Column)
-        doc.Create.NewFamilyInstance(Line.CreateBound(New XYZ(30, 0, 0), New XYZ(30, 0, 12)), column, level1, StructuralType.Column)
-        Dim straight As FamilyInstance = doc.Create.NewFamilyInstance(Line.CreateBound(New XYZ(0, 0, 12), New XYZ(30, 0, 12)), beam, level2, StructuralType.Beam)
-        doc.Create.NewFamilyInstance(Arc.Create(New XYZ(0, 0, 12), New XYZ(30, 0, 12), New XYZ(15, 10, 12)), beam, level2, StructuralType.Beam)
-        Dim brace As FamilyInstance = doc.Create.NewFamilyInstance(Line.CreateBound(New XYZ(0, 0, 0), New XYZ(30, 0, 12)), beam, level1, StructuralType.Brace)
-        Wall.Create(doc, Line.CreateBound(New XYZ(0, 30, 0), New XYZ(30, 30, 0)), wallType.Id, level1.Id, 12, 0, False, True)
-        Wall.Create(doc, Line.CreateBound(New XYZ(30, 0, 0), New XYZ(30, 30, 0)), wallType.Id, level1.Id, 12, 0, False, True)
-        Dim corners As XYZ() = {New XYZ(0, 0, 12), New XYZ(30, 0, 12), New XYZ(30, 30, 12), New XYZ(0, 30, 12)}
-        Dim profile As New CurveArray
+        doc.Create.NewFamilyInstance(L(P(0, 0, 0), P(0, 0, 12)), column, level1, StructuralType.Column)
+        doc.Create.NewFamilyInstance(L(P(30, 0, 0), P(30, 0, 12)), column, level1, StructuralType.Column)
+        Dim straight As FamilyInstance = doc.Create.NewFamilyInstance(L(P(0, 0, 12), P(30, 0, 12)), beam, level2, StructuralType.Beam)
+        doc.Create.NewFamilyInstance(Arc.Create(P(0, 0, 12), P(30, 0, 12), P(15, 10, 12)), beam, level2, StructuralType.Beam)
+        Dim brace As FamilyInstance = doc.Create.NewFamilyInstance(L(P(0, 0, 0), P(30, 0, 12)), beam, level1, StructuralType.Brace)
+        Wall.Create(doc, L(P(0, 30, 0), P(30, 30, 0)), wallType.Id, level1.Id, 12, 0, False, True)
+        Wall.Create(doc, L(P(30, 0, 0), P(30, 30, 0)), wallType.Id, level1.Id, 12, 0, False, True)
+        Dim corners As XYZ() = {P(0, 0, 12), P(30, 0, 12), P(30, 30, 12), P(0, 30, 12)}, profile As New CurveArray
         For i As Integer = 0 To 3
-            profile.Append(Line.CreateBound(corners(i), corners((i + 1) Mod 4)))
+            profile.Append(L(corners(i), corners((i + 1) Mod 4)))
         Next
         doc.Create.NewFloor(profile, slab, level2, True)
-        doc.Create.NewFamilyInstance(New XYZ(0, 0, 0), footing, level1, StructuralType.Footing)
+        doc.Create.NewFamilyInstance(P(0, 0, 0), footing, level1, StructuralType.Footing)
         Dim dead As LoadCase = LoadCase.Create(doc, "Dead", LoadNatureCategory.Dead), live As LoadCase = LoadCase.Create(doc, "Live", LoadNatureCategory.Live)
         LoadCombination.Create(doc, "Strength", {New LoadComponent(dead.Id, 1.2), New LoadComponent(live.Id, 1.6)})
-        LoadBase.Create(Of PointLoad)(doc, {New XYZ(15, 0, 12)}, New XYZ(0, 0, -UnitUtils.ConvertToInternalUnits(10, DisplayUnitType.DUT_KIPS)), dead.Id)
-        LoadBase.Create(Of LineLoad)(doc, {New XYZ(0, 0, 12), New XYZ(30, 0, 12)}, New XYZ(0, 0, -UnitUtils.ConvertToInternalUnits(2, DisplayUnitType.DUT_KILONEWTONS_PER_METER)), live.Id)
-        LoadBase.Create(Of AreaLoad)(doc, corners, New XYZ(0, 0, -UnitUtils.ConvertToInternalUnits(3, DisplayUnitType.DUT_KILONEWTONS_PER_SQUARE_METER)), live.Id)
+        LoadBase.Create(Of PointLoad)(doc, {P(15, 0, 12)}, P(0, 0, -UnitUtils.ConvertToInternalUnits(10, DisplayUnitType.DUT_KIPS)), dead.Id)
+        LoadBase.Create(Of LineLoad)(doc, {P(0, 0, 12), P(30, 0, 12)}, P(0, 0, -UnitUtils.ConvertToInternalUnits(2, DisplayUnitType.DUT_KILONEWTONS_PER_METER)), live.Id)
+        LoadBase.Create(Of AreaLoad)(doc, corners, P(0, 0, -UnitUtils.ConvertToInternalUnits(3, DisplayUnitType.DUT_KILONEWTONS_PER_SQUARE_METER)), live.Id)
         t.Commit()
         Dim uiDoc As New UIDocument(doc)
         uiDoc.Selection.SetElementIds({straight.Id, brace.Id})
