@@ -1,5 +1,4 @@
-' The .EXR model file exchanged with ZenleLixXCAD: a header, then the 13 tables, each as its count
-' and its records. Lengths are in feet; forces in the units that ForceUnits names.
+' The .EXR model file: a header and 13 tables. Lengths in feet, forces in ForceUnits.
 Public Structure RevitPoint
     Public X, Y, Z As Double
 End Structure
@@ -12,7 +11,7 @@ Public Structure RevitGrid
     Public RevitId As Integer, Name As String, X1, Y1, X2, Y2 As Double
 End Structure
 
-' Kind: 1 column, 2 beam, 3 brace, 4 precast slab beam. PM, a point halfway along, is kept for arcs.
+' Kind: 1 column, 2 beam, 3 brace, 4 precast slab beam. PM: the point halfway along.
 Public Structure RevitFrame
     Public RevitId, Kind As Integer, FamilyName, SectionName, MaterialName As String, Depth, Width As Double, P1, P2, PM As RevitPoint
 End Structure
@@ -21,7 +20,6 @@ Public Structure RevitWall
     Public RevitId As Integer, SectionName, MaterialName As String, Thickness As Double, LevelName As String, Height As Double, P1, P2 As RevitPoint
 End Structure
 
-' X1, Y1 to X2, Y2 is the floor's bounding rectangle.
 Public Structure RevitFloor
     Public RevitId As Integer, SectionName, MaterialName As String, Thickness As Double, IsDeck As Boolean, LevelName As String, X1, Y1, X2, Y2 As Double
 End Structure
@@ -38,12 +36,10 @@ Public Structure RevitLoadCase
     Public Name, Nature As String
 End Structure
 
-' Formula is like 1.2*Dead + 1.6*Live.
 Public Structure RevitLoadCombo
     Public Name, Formula As String
 End Structure
 
-' A point load has P1 = P2; an area load has the corners of its bounding box.
 Public Structure RevitLoad
     Public RevitId As Integer, CaseName As String, P1, P2 As RevitPoint, Fx, Fy, Fz As Double
 End Structure
@@ -56,7 +52,6 @@ Public Class S_AutoDeskModel
     Public Footings() As RevitFooting, Materials() As RevitMaterial, LoadCases() As RevitLoadCase, LoadCombos() As RevitLoadCombo
     Public PointLoads(), LineLoads(), AreaLoads() As RevitLoad
 
-    ' The 13 tables, in the order of the file.
     Public Shared ReadOnly TableNames As String() = {"Levels", "Lines", "Walls", "Grids", "Floors", "Footings", "Arcs", "Materials", "LoadCases", "LoadCombos", "PointLoads", "LineLoads", "AreaLoads"}
 
     Public Sub Initialize()
@@ -64,10 +59,6 @@ Public Class S_AutoDeskModel
             SetTable(name, Array.CreateInstance(GetType(S_AutoDeskModel).GetField(name).FieldType.GetElementType(), 0))
         Next
     End Sub
-
-    Public Function GetTable(name As String) As Array
-        Return GetType(S_AutoDeskModel).GetField(name).GetValue(Me)
-    End Function
 
     Public Sub SetTable(name As String, table As Array)
         GetType(S_AutoDeskModel).GetField(name).SetValue(Me, table)
@@ -116,39 +107,38 @@ Public Class S_AutoDeskModel
 End Class
 
 Public Module ModelFile
-    ' The file's first value; a file that starts with another is not a model file.
-    Public Const ModelFileVersion As Integer = 3
+    Private ReadOnly HeaderNames As String() = {"Version", "IsRevitModelAvailable", "ModelAvailable", "IsUpdatingETABSModel", "SelectedObjectOnly", "ForceUnits", "ProjectName"}
 
+    ' VersionNo comes first: a file that does not start with 3 is not a model file.
     Public Sub SaveAutoDeskModel(model As S_AutoDeskModel, fileNumber As Integer)
         FilePut(fileNumber, model.VersionNo)
-        For Each value As Object In {model.Version, model.IsRevitModelAvailable, model.ModelAvailable, model.IsUpdatingETABSModel, model.SelectedObjectOnly, model.ForceUnits, model.ProjectName}
-            FilePutObject(fileNumber, value)
+        For Each name In HeaderNames
+            FilePutObject(fileNumber, CallByName(model, name, CallType.Get))
         Next
         For Each name In S_AutoDeskModel.TableNames
-            Dim count As Integer = CallByName(model, "Number" & name, CallType.Get), table As Array = model.GetTable(name)
+            Dim count As Integer = CallByName(model, "Number" & name, CallType.Get)
             FilePut(fileNumber, count)
             For i As Integer = 0 To count - 1
-                FilePut(fileNumber, CType(table.GetValue(i), ValueType))
+                FilePut(fileNumber, CType(CallByName(model, name, CallType.Get)(i), ValueType))
             Next
         Next
     End Sub
 
     Public Function OpenAutoDeskModel(model As S_AutoDeskModel, fileNumber As Integer) As Boolean
-        With model
-            FileGet(fileNumber, .VersionNo)
-            If .VersionNo <> ModelFileVersion Then
-                MsgBox("This file is not a ZenleLixXCAD model file of version " & ModelFileVersion & ".")
-                Return False
-            End If
-            FileGetObject(fileNumber, .Version) : FileGetObject(fileNumber, .IsRevitModelAvailable) : FileGetObject(fileNumber, .ModelAvailable)
-            FileGetObject(fileNumber, .IsUpdatingETABSModel) : FileGetObject(fileNumber, .SelectedObjectOnly) : FileGetObject(fileNumber, .ForceUnits)
-            FileGetObject(fileNumber, .ProjectName)
-        End With
-        model.Initialize()
+        FileGet(fileNumber, model.VersionNo)
+        If model.VersionNo <> 3 Then
+            MsgBox("This file is not a ZenleLixXCAD model file of version 3.")
+            Return False
+        End If
+        For Each name In HeaderNames
+            Dim value As Object = Nothing
+            FileGetObject(fileNumber, value)
+            CallByName(model, name, CallType.Let, value)
+        Next
         For Each name In S_AutoDeskModel.TableNames
             Dim count As Integer
             FileGet(fileNumber, count)
-            Dim table As Array = Array.CreateInstance(model.GetTable(name).GetType().GetElementType(), count)
+            Dim table As Array = Array.CreateInstance(GetType(S_AutoDeskModel).GetField(name).FieldType.GetElementType(), count)
             For i As Integer = 0 To count - 1
                 Dim record As ValueType = table.GetValue(i)
                 FileGet(fileNumber, record)

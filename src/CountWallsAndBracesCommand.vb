@@ -23,13 +23,12 @@ Public Class CountWallsAndBracesCommand
     End Function
 
     Private Function CountWalls(ByVal m_revit As UIDocument) As Boolean
-        Dim walls As Integer = New FilteredElementCollector(m_revit.Document).OfClass(GetType(Wall)).GetElementCount()
-        TaskDialog.Show("Count Walls", "Walls: " & walls)
+        TaskDialog.Show("Count Walls", "Walls: " & New FilteredElementCollector(m_revit.Document).OfClass(GetType(Wall)).GetElementCount())
         Return True
     End Function
 
     Private Function CountBeamsAndBraces(ByVal m_revit As UIDocument) As Boolean
-        ' Beams and braces are both framing family instances, told apart by their structural type.
+        ' Both are framing instances, told apart by their structural type.
         Dim beams As Integer = 0, braces As Integer = 0
         For Each instance As FamilyInstance In New FilteredElementCollector(m_revit.Document).OfClass(GetType(FamilyInstance))
             If instance.StructuralType = StructuralType.Beam Then beams += 1

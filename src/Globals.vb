@@ -1,11 +1,11 @@
-' State that the commands, forms and helpers share, and the steps that start every command.
+' Shared state, and the steps that start a command.
 Public Module Globals
     Public SharedFileDefined, FormCancelled, DoRevitSelectedItemsOnly, ImportFrames As Boolean
-    Public pApplication As UIApplication
-    Public LogFileName, SharedParametersFileName As String
-    Public oForm As frmOptions, sForm As FrmStatus
+    Public pApplication As UIApplication, LogFileName, SharedParametersFileName As String
+    Public oForm As frmOptions, sForm As FrmStatus, StatusForm As ETABsExportNewModelForm
+    ' Kept, so the next import offers the same choices.
+    Public SelectedColumnTypes, SelectedBeamTypes, SelectedBraceTypes, SelectedPrecastSlabBeamTypes As New Choices(StringComparer.OrdinalIgnoreCase)
 
-    ' The tables collected from the Revit project, each as its count and its records.
     Public NumberRevitProjectLevels, NumberRevitProjectLines, NumberRevitProjectWalls, NumberRevitProjectGrids, NumberRevitProjectFloors As Integer
     Public NumberRevitProjectFootings, NumberRevitProjectArcs, NumberRevitProjectMaterials, NumberRevitProjectLoadCases As Integer
     Public NumberRevitProjectLoadCombos, NumberRevitProjectPointLoads, NumberRevitProjectLineLoads, NumberRevitProjectAreaLoads As Integer
@@ -14,12 +14,10 @@ Public Module Globals
     Public RevitProjectMaterials() As RevitMaterial, RevitProjectLoadCases() As RevitLoadCase, RevitProjectLoadCombos() As RevitLoadCombo
     Public RevitProjectPointLoads(), RevitProjectLineLoads(), RevitProjectAreaLoads() As RevitLoad
 
-    ' The Revit version that this add-in is built for and writes into the model file.
-    Public Const RevitVersion As String = "2017"
     Private Const ProductName As String = "ZenleLixXRevit"
-
-    ' Material class names as Revit shows them in its language, to the English names of the model file.
-    Private mMaterialClassToEnglish As Dictionary(Of String, String)
+    ' Material classes in English (language 0) and German (1) Revit; the model file is English.
+    Private ReadOnly MaterialClasses As String()() = {New String() {"Concrete", "Steel"}, New String() {"Beton", "Stahl"}}
+    Private mMaterialClasses As String()
     Private mLicenseServer As New LicenseServer, mLicensed As Boolean, mLicenseReason As String
 
     Public Sub SetRevitApplication(application As UIApplication)
@@ -28,35 +26,22 @@ Public Module Globals
 
     Public Function CheckMatchingRevitVersion(commandData As ExternalCommandData) As Boolean
         Dim running As String = commandData.Application.Application.VersionNumber
-        If running = RevitVersion Then Return True
-        MsgBox(ProductName & " is built for Revit " & RevitVersion & " and cannot run in Revit " & running & ".")
-        Return False
+        If running <> "2017" Then MsgBox(ProductName & " is built for Revit 2017, not for Revit " & running & ".")
+        Return running = "2017"
     End Function
 
     Public Function InitializeInternationalToEnglishFamilyAndParameterDictionary() As Boolean
-        Select Case pApplication.Application.Language
-            Case Autodesk.Revit.ApplicationServices.LanguageType.English_USA
-                mMaterialClassToEnglish = New Dictionary(Of String, String) From {{"Concrete", "Concrete"}, {"Steel", "Steel"}}
-            Case Autodesk.Revit.ApplicationServices.LanguageType.German
-                mMaterialClassToEnglish = New Dictionary(Of String, String) From {{"Beton", "Concrete"}, {"Stahl", "Steel"}}
-            Case Else
-                MsgBox(ProductName & " runs in English and German Revit only.")
-                Return False
-        End Select
-        Return True
+        Dim language As Integer = pApplication.Application.Language
+        If language < 0 OrElse language > 1 Then MsgBox(ProductName & " runs in English and German Revit only.") Else mMaterialClasses = MaterialClasses(language)
+        Return language >= 0 AndAlso language <= 1
     End Function
 
-    ' A class that the dictionary lacks keeps its own name either way.
     Public Function MaterialClassName(name As String, toEnglish As Boolean) As String
-        For Each pair In mMaterialClassToEnglish
-            If toEnglish And pair.Key = name Then Return pair.Value
-            If Not toEnglish And pair.Value = name Then Return pair.Key
-        Next
-        Return name
+        Dim i As Integer = Array.IndexOf(If(toEnglish, mMaterialClasses, MaterialClasses(0)), name)
+        Return If(i < 0, name, If(toEnglish, MaterialClasses(0), mMaterialClasses)(i))
     End Function
 
     Public Sub InitializeLevel()
-        ' Does nothing: stories without a level are not assigned to one.
     End Sub
 
     Public Sub CheckOnLicense()
@@ -73,16 +58,19 @@ Public Module Globals
         mLicensed = False
     End Sub
 
-    ' True: the selection's ids. False: every element of the active document, types included.
+    ' Types are included: the update form offers them.
     Public Function GetAllElements(selectedOnly As Boolean) As ICollection(Of ElementId)
         Try
             If selectedOnly Then Return pApplication.ActiveUIDocument.Selection.GetElementIds()
             Dim doc As Document = pApplication.ActiveUIDocument.Document
-            Return New FilteredElementCollector(doc).WhereElementIsElementType().ToElementIds().Concat(
-                New FilteredElementCollector(doc).WhereElementIsNotElementType().ToElementIds()).ToList()
+            Return New FilteredElementCollector(doc).WhereElementIsElementType().Concat(New FilteredElementCollector(doc).WhereElementIsNotElementType()).Select(Function(e) e.Id).ToList()
         Catch
             Return Nothing
         End Try
+    End Function
+
+    Public Function ElementsOf(type As Type) As FilteredElementCollector
+        Return New FilteredElementCollector(pApplication.ActiveUIDocument.Document).OfClass(type)
     End Function
 
     Public Function GetTempPath() As String

@@ -1,7 +1,8 @@
-' Stand-in for the Revit 2017 API's database part: a plain in-memory document with only the members
-' that WeldeLio, the host and the tests call, under Revit's names; not Autodesk's code. As in Revit,
-' a change outside a started Transaction throws, and a Transaction or TransactionGroup disposed
-' without Commit rolls back the elements added since it started.
+' Stand-in for the Revit 2017 API's database, in memory. Adding elements or changing types, parameters or
+' units outside a started Transaction throws; disposing a started transaction removes what it added.
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.DB.Structure
+
 Namespace Autodesk.Revit.DB
 
 Public Class ElementId
@@ -13,9 +14,6 @@ Public Class ElementId
     Public Overrides Function Equals(obj As Object) As Boolean
         Return TypeOf obj Is ElementId AndAlso obj.IntegerValue = IntegerValue
     End Function
-    Public Overrides Function GetHashCode() As Integer
-        Return IntegerValue
-    End Function
 End Class
 
 Public Class ElementSet
@@ -26,9 +24,9 @@ Public Class View
 End Class
 
 Public Enum BuiltInCategory
-    OST_StructuralColumns = -2001330
-    OST_StructuralFraming = -2001320
-    OST_StructuralFoundation = -2001300
+    OST_StructuralColumns
+    OST_StructuralFraming
+    OST_StructuralFoundation
 End Enum
 
 Public Class Parameter
@@ -44,74 +42,53 @@ Public Class Parameter
 End Class
 
 Public Class BoundingBoxXYZ
-    Public Min As XYZ, Max As XYZ
+    Public Min, Max As XYZ
 End Class
 
 Public Class Element
-    Public Id As ElementId, Document As Document, LevelId As ElementId = ElementId.InvalidElementId
-    Public Location As Location
-    Friend mName As String = "", mTypeId As ElementId, mCategory As BuiltInCategory, mPoints As New List(Of XYZ)
-    Friend mParameters As New Dictionary(Of String, Parameter)
-    Public Property Name As String
-        Get
-            Return mName
-        End Get
-        Set(value As String)
-            Document.Check()
-            mName = value
-        End Set
-    End Property
+    Public Id As ElementId, Document As Document, LevelId As ElementId, Location As Location, Name As String = ""
+    Friend mTypeId As ElementId, mCategory As BuiltInCategory, mPoints As New List(Of XYZ), mParameters As New Dictionary(Of String, Parameter)
     Public Function ChangeTypeId(typeId As ElementId) As ElementId
         Document.Check()
         mTypeId = typeId
         Return Id
     End Function
     Public Function LookupParameter(name As String) As Parameter
-        Return If(mParameters.ContainsKey(name), mParameters(name), Nothing)
+        mParameters.TryGetValue(name, LookupParameter)
     End Function
-    ' Only the host and the tests give elements parameters; the add-in reads and sets them.
     Public Sub AddParameter(name As String, value As Double)
         mParameters(name) = New Parameter With {.mOwner = Me, .mValue = value}
     End Sub
-    ' The box around the element's location or outline; Nothing for an element without geometry.
+    ' Around the outline of a floor or area load.
     Public ReadOnly Property BoundingBox(view As View) As BoundingBoxXYZ
         Get
-            Dim pts As New List(Of XYZ)(mPoints)
-            If TypeOf Location Is LocationPoint Then pts.Add(CType(Location, LocationPoint).Point)
-            If TypeOf Location Is LocationCurve Then pts.AddRange(CType(Location, LocationCurve).Curve.Points())
-            If pts.Count = 0 Then Return Nothing
+            If mPoints.Count = 0 Then Return Nothing
             Return New BoundingBoxXYZ With {
-                .Min = New XYZ(pts.Min(Function(p) p.X), pts.Min(Function(p) p.Y), pts.Min(Function(p) p.Z)),
-                .Max = New XYZ(pts.Max(Function(p) p.X), pts.Max(Function(p) p.Y), pts.Max(Function(p) p.Z))}
+                .Min = New XYZ(mPoints.Min(Function(p) p.X), mPoints.Min(Function(p) p.Y), mPoints.Min(Function(p) p.Z)),
+                .Max = New XYZ(mPoints.Max(Function(p) p.X), mPoints.Max(Function(p) p.Y), mPoints.Max(Function(p) p.Z))}
         End Get
     End Property
 End Class
 
 Public Class ElementType
     Inherits Element
-    Public FamilyName As String = ""
+    Public FamilyName As String
     Public Function Duplicate(name As String) As ElementType
         Dim copy As ElementType = MemberwiseClone()
-        copy.mName = name
-        copy.mParameters = New Dictionary(Of String, Parameter)
-        For Each p In mParameters
-            copy.AddParameter(p.Key, p.Value.mValue)
-        Next
+        copy.Name = name
+        copy.mParameters = mParameters.ToDictionary(Function(p) p.Key, Function(p) New Parameter With {.mOwner = copy, .mValue = p.Value.mValue})
         Return Document.Add(copy)
     End Function
 End Class
 
 Public Enum MaterialFunctionAssignment
-    None = 0
     [Structure] = 1
     StructuralDeck = 200
 End Enum
 
-' A single layer is all that the add-in builds and reads.
 Public Class CompoundStructure
     Private mFunction As MaterialFunctionAssignment, mWidth As Double, mMaterialId As ElementId
     Public Shared Function CreateSingleLayerCompoundStructure(layerFunction As MaterialFunctionAssignment, width As Double, materialId As ElementId) As CompoundStructure
-        If width <= 0 Then Throw New ArgumentOutOfRangeException("width")
         Return New CompoundStructure With {.mFunction = layerFunction, .mWidth = width, .mMaterialId = materialId}
     End Function
     Public Function GetWidth() As Double
@@ -135,9 +112,9 @@ Public Class HostObjAttributes
         Document.Check()
         mStructure = layers
     End Sub
-    ' Revit brings its types with the project template; the host and the tests make them.
+    ' Revit's types come with its template; the host and the tests make them.
     Public Shared Function Create(Of T As {HostObjAttributes, New})(document As Document, name As String, layers As CompoundStructure) As T
-        Return document.Add(New T With {.mName = name, .mStructure = layers})
+        Return document.Add(New T With {.Name = name, .mStructure = layers})
     End Function
 End Class
 
@@ -153,53 +130,31 @@ Public Class FamilySymbol
     Inherits ElementType
     Friend mMaterialId As ElementId
     Public Shared Function Create(document As Document, familyName As String, name As String, category As BuiltInCategory, materialId As ElementId) As FamilySymbol
-        Return document.Add(New FamilySymbol With {.FamilyName = familyName, .mName = name, .mCategory = category, .mMaterialId = materialId})
+        Return document.Add(New FamilySymbol With {.FamilyName = familyName, .Name = name, .mCategory = category, .mMaterialId = materialId})
     End Function
 End Class
 
 Public Class Material
     Inherits Element
-    Private mClass As String = ""
-    Public Property MaterialClass As String
-        Get
-            Return mClass
-        End Get
-        Set(value As String)
-            Document.Check()
-            mClass = value
-        End Set
-    End Property
+    Public MaterialClass As String
     Public Shared Function Create(document As Document, name As String) As ElementId
-        Return document.Add(New Material With {.mName = name}).Id
+        Return document.Add(New Material With {.Name = name}).Id
     End Function
 End Class
 
 Public Class Level
     Inherits Element
-    Private mElevation As Double
-    Public Property Elevation As Double
-        Get
-            Return mElevation
-        End Get
-        Set(value As Double)
-            Document.Check()
-            mElevation = value
-        End Set
-    End Property
+    Public Elevation As Double
     Public Shared Function Create(document As Document, elevation As Double) As Level
-        Return document.Add(New Level With {.mElevation = elevation})
+        Return document.Add(New Level With {.Elevation = elevation})
     End Function
 End Class
 
 Public Class Grid
     Inherits Element
-    Public ReadOnly Property Curve As Curve
-        Get
-            Return CType(Location, LocationCurve).Curve
-        End Get
-    End Property
+    Public Curve As Curve
     Public Shared Function Create(document As Document, line As Line) As Grid
-        Return document.Add(New Grid With {.Location = New LocationCurve(line)})
+        Return document.Add(New Grid With {.Curve = line})
     End Function
 End Class
 
@@ -216,7 +171,7 @@ Public Class Wall
         End Get
     End Property
     Public Shared Function Create(document As Document, curve As Curve, wallTypeId As ElementId, levelId As ElementId, height As Double, offset As Double, flip As Boolean, structural As Boolean) As Wall
-        Dim w As New Wall With {.mTypeId = wallTypeId, .LevelId = levelId, .Location = New LocationCurve(curve)}
+        Dim w As New Wall With {.mTypeId = wallTypeId, .LevelId = levelId, .Location = New LocationCurve With {.Curve = curve}}
         w.AddParameter("Unconnected Height", height)
         Return document.Add(w)
     End Function
@@ -233,10 +188,7 @@ End Class
 
 Public Class FamilyInstance
     Inherits Element
-    Public ReadOnly StructuralType As [Structure].StructuralType
-    Friend Sub New(symbol As FamilySymbol, level As Level, type As [Structure].StructuralType, location As Location)
-        mTypeId = symbol.Id : mCategory = symbol.mCategory : LevelId = level.Id : StructuralType = type : Me.Location = location
-    End Sub
+    Public StructuralType As [Structure].StructuralType
     Public ReadOnly Property Symbol As FamilySymbol
         Get
             Return Document.GetElement(mTypeId)
@@ -250,7 +202,6 @@ Public Class FamilyInstance
 End Class
 
 Public Class Location
-    Friend mOwner As Element
 End Class
 
 Public Class LocationPoint
@@ -260,23 +211,11 @@ End Class
 
 Public Class LocationCurve
     Inherits Location
-    Private mCurve As Curve
-    Public Sub New(curve As Curve)
-        mCurve = curve
-    End Sub
-    Public Property Curve As Curve
-        Get
-            Return mCurve
-        End Get
-        Set(value As Curve)
-            mOwner.Document.Check()
-            mCurve = value
-        End Set
-    End Property
+    Public Curve As Curve
 End Class
 
 Public Class XYZ
-    Public ReadOnly X As Double, Y As Double, Z As Double
+    Public ReadOnly X, Y, Z As Double
     Public Sub New(x As Double, y As Double, z As Double)
         Me.X = x : Me.Y = y : Me.Z = z
     End Sub
@@ -295,9 +234,6 @@ Public Class XYZ
     Public Function CrossProduct(b As XYZ) As XYZ
         Return New XYZ(Y * b.Z - Z * b.Y, Z * b.X - X * b.Z, X * b.Y - Y * b.X)
     End Function
-    Public Function Normalize() As XYZ
-        Return Me * (1 / Math.Sqrt(DotProduct(Me)))
-    End Function
 End Class
 
 Public MustInherit Class Curve
@@ -305,11 +241,7 @@ Public MustInherit Class Curve
     Public Function GetEndPoint(index As Integer) As XYZ
         Return mEnds(index)
     End Function
-    ' Only normalized parameters, from 0 at the start to 1 at the end, are called.
     Public MustOverride Function Evaluate(parameter As Double, normalized As Boolean) As XYZ
-    Friend Function Points() As XYZ()
-        Return {mEnds(0), Evaluate(0.25, True), Evaluate(0.5, True), Evaluate(0.75, True), mEnds(1)}
-    End Function
 End Class
 
 Public Class Line
@@ -324,23 +256,21 @@ End Class
 
 Public Class Arc
     Inherits Curve
-    ' The centre, the radius, unit vectors from the centre to the start and a quarter turn on, and
-    ' the angle swept from end0 through pointOnArc to end1.
-    Private mCenter As XYZ, mRadius As Double, mU As XYZ, mV As XYZ, mAngle As Double
+    ' Centre, radii to the start and a quarter turn on, angle swept to end1.
+    Private mCenter, mU, mV As XYZ, mAngle As Double
     Public Shared Function Create(end0 As XYZ, end1 As XYZ, pointOnArc As XYZ) As Arc
         Dim a As XYZ = end0 - pointOnArc, b As XYZ = end1 - pointOnArc, n As XYZ = a.CrossProduct(b)
         Dim arc As New Arc With {.mEnds = {end0, end1}}
         arc.mCenter = pointOnArc + (b * a.DotProduct(a) - a * b.DotProduct(b)).CrossProduct(n) * (1 / (2 * n.DotProduct(n)))
-        arc.mRadius = Math.Sqrt((end0 - arc.mCenter).DotProduct(end0 - arc.mCenter))
-        arc.mU = (end0 - arc.mCenter).Normalize()
-        arc.mV = n.Normalize().CrossProduct(arc.mU) * -1
+        arc.mU = end0 - arc.mCenter
+        arc.mV = arc.mU.CrossProduct(n) * (1 / Math.Sqrt(n.DotProduct(n)))
         Dim e As XYZ = end1 - arc.mCenter
         arc.mAngle = Math.Atan2(e.DotProduct(arc.mV), e.DotProduct(arc.mU))
         If arc.mAngle <= 0 Then arc.mAngle += 2 * Math.PI
         Return arc
     End Function
     Public Overrides Function Evaluate(parameter As Double, normalized As Boolean) As XYZ
-        Return mCenter + (mU * Math.Cos(parameter * mAngle) + mV * Math.Sin(parameter * mAngle)) * mRadius
+        Return mCenter + mU * Math.Cos(parameter * mAngle) + mV * Math.Sin(parameter * mAngle)
     End Function
 End Class
 
@@ -353,8 +283,7 @@ End Class
 
 Public Class Document
     Friend mElements As New List(Of Element), mOpenTransactions As Integer, mUnits As New Units(UnitSystem.Imperial)
-    Public ReadOnly PathName As String, Title As String, Create As Creation.Document
-    ' Revit opens documents from files; the host and the tests make them empty.
+    Public ReadOnly PathName, Title As String, Create As Creation.Document
     Public Sub New(pathName As String, title As String)
         Me.PathName = pathName : Me.Title = title : Create = New Creation.Document With {.mDoc = Me}
     End Sub
@@ -375,45 +304,44 @@ Public Class Document
         Check()
         e.Document = Me
         e.Id = New ElementId(If(mElements.Count = 0, 1, mElements.Last().Id.IntegerValue + 1))
-        If e.Location IsNot Nothing Then e.Location.mOwner = e
         mElements.Add(e)
         Return e
     End Function
 End Class
 
 Public Enum TransactionStatus
-    Uninitialized = 0
-    Started = 1
-    RolledBack = 2
-    Committed = 3
+    Started
+    Committed
 End Enum
 
 Public Class TransactionGroup
     Implements IDisposable
-    Protected mDoc As Document, mName As String, mStatus As TransactionStatus, mMark As Integer, mOpens As Integer
+    ' -1 when not started.
+    Protected mDoc As Document, mName As String, mOpens As Integer, mStart As Integer = -1
     Public Sub New(document As Document, Optional name As String = "")
         mDoc = document : mName = name
     End Sub
     Public Function Start(name As String) As TransactionStatus
-        mMark = mDoc.mElements.Count
+        mStart = mDoc.mElements.Count
         mDoc.mOpenTransactions += mOpens
-        mStatus = TransactionStatus.Started
-        Return mStatus
+        Return TransactionStatus.Started
     End Function
-    Private Function Finish(status As TransactionStatus) As TransactionStatus
-        If mStatus = TransactionStatus.Started Then mDoc.mOpenTransactions -= mOpens : mStatus = status
-        If status = TransactionStatus.RolledBack Then mDoc.mElements.RemoveRange(mMark, mDoc.mElements.Count - mMark)
-        Return mStatus
-    End Function
+    Private Sub Finish(rollBack As Boolean)
+        If mStart < 0 Then Return
+        mDoc.mOpenTransactions -= mOpens
+        If rollBack Then mDoc.mElements.RemoveRange(mStart, mDoc.mElements.Count - mStart)
+        mStart = -1
+    End Sub
     Public Function Commit() As TransactionStatus
-        Return Finish(TransactionStatus.Committed)
+        Finish(False)
+        Return TransactionStatus.Committed
     End Function
     Public Sub Dispose() Implements IDisposable.Dispose
-        If mStatus = TransactionStatus.Started Then Finish(TransactionStatus.RolledBack)
+        Finish(True)
     End Sub
 End Class
 
-' Starts, commits and rolls back as a group does, and while started lets the document change.
+' A group that, while started, lets the document change.
 Public Class Transaction
     Inherits TransactionGroup
     Public Sub New(document As Document, name As String)
@@ -426,17 +354,16 @@ Public Class Transaction
 End Class
 
 Public Class FilteredElementCollector
-    Implements IEnumerable(Of Element)
-    Private mItems As IEnumerable(Of Element)
+    Inherits List(Of Element)
     Public Sub New(document As Document, Optional elementIds As ICollection(Of ElementId) = Nothing)
-        mItems = document.mElements.Where(Function(e) elementIds Is Nothing OrElse elementIds.Contains(e.Id)).ToList()
+        MyBase.New(document.mElements.Where(Function(e) elementIds Is Nothing OrElse elementIds.Contains(e.Id)))
     End Sub
-    Private Function Keep(test As Func(Of Element, Boolean)) As FilteredElementCollector
-        mItems = mItems.Where(test).ToList()
+    Private Function Keep(test As Predicate(Of Element)) As FilteredElementCollector
+        RemoveAll(Function(e) Not test(e))
         Return Me
     End Function
     Public Function OfClass(type As Type) As FilteredElementCollector
-        Return Keep(Function(e) type.IsInstanceOfType(e))
+        Return Keep(AddressOf type.IsInstanceOfType)
     End Function
     Public Function OfCategory(category As BuiltInCategory) As FilteredElementCollector
         Return Keep(Function(e) e.mCategory = category)
@@ -447,41 +374,32 @@ Public Class FilteredElementCollector
     Public Function WhereElementIsNotElementType() As FilteredElementCollector
         Return Keep(Function(e) Not TypeOf e Is ElementType)
     End Function
-    Public Function ToElementIds() As ICollection(Of ElementId)
-        Return mItems.Select(Function(e) e.Id).ToList()
-    End Function
     Public Function GetElementCount() As Integer
-        Return mItems.Count()
-    End Function
-    Public Function GetEnumerator() As IEnumerator(Of Element) Implements IEnumerable(Of Element).GetEnumerator
-        Return mItems.GetEnumerator()
-    End Function
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return mItems.GetEnumerator()
+        Return Count
     End Function
 End Class
 
 Public Enum UnitSystem
-    Metric = 0
-    Imperial = 1
+    Metric
+    Imperial
 End Enum
 
 Public Enum UnitType
-    UT_Force = 10
+    UT_Force
 End Enum
 
 Public Enum DisplayUnitType
-    DUT_KILONEWTONS = 58
-    DUT_KIPS = 62
-    DUT_KILONEWTONS_PER_METER = 68
-    DUT_KILONEWTONS_PER_SQUARE_METER = 76
+    DUT_KILONEWTONS
+    DUT_KIPS
+    DUT_KILONEWTONS_PER_METER
+    DUT_KILONEWTONS_PER_SQUARE_METER
 End Enum
 
 Public Class FormatOptions
     Public DisplayUnits As DisplayUnitType
 End Class
 
-' Only the force format is kept: kips in an imperial project, kilonewtons in a metric one.
+' Forces only: kips in an imperial project, kilonewtons in a metric one.
 Public Class Units
     Private mForce As DisplayUnitType
     Public Sub New(system As UnitSystem)
@@ -494,19 +412,14 @@ End Class
 
 ' Revit's internal units are feet, kilograms and seconds: a force is in kg*ft/s2.
 Public Class UnitUtils
-    Private Shared Function Factor(unit As DisplayUnitType) As Double
-        Select Case unit
-            Case DisplayUnitType.DUT_KILONEWTONS : Return 1000 / 0.3048
-            Case DisplayUnitType.DUT_KIPS : Return 4448.2216152605 / 0.3048
-            Case DisplayUnitType.DUT_KILONEWTONS_PER_METER : Return 1000
-        End Select
-        Return 1000 * 0.3048
-    End Function
+    Private Shared ReadOnly Factors As New Dictionary(Of DisplayUnitType, Double) From {
+        {DisplayUnitType.DUT_KILONEWTONS, 1000 / 0.3048}, {DisplayUnitType.DUT_KIPS, 4448.2216152605 / 0.3048},
+        {DisplayUnitType.DUT_KILONEWTONS_PER_METER, 1000}, {DisplayUnitType.DUT_KILONEWTONS_PER_SQUARE_METER, 1000 * 0.3048}}
     Public Shared Function ConvertFromInternalUnits(value As Double, displayUnit As DisplayUnitType) As Double
-        Return value / Factor(displayUnit)
+        Return value / Factors(displayUnit)
     End Function
     Public Shared Function ConvertToInternalUnits(value As Double, displayUnit As DisplayUnitType) As Double
-        Return value * Factor(displayUnit)
+        Return value * Factors(displayUnit)
     End Function
 End Class
 End Namespace
@@ -514,18 +427,19 @@ End Namespace
 Namespace Autodesk.Revit.Creation
 Public Class Document
     Friend mDoc As DB.Document
-    Public Function NewFamilyInstance(curve As DB.Curve, symbol As DB.FamilySymbol, level As DB.Level, structuralType As DB.Structure.StructuralType) As DB.FamilyInstance
-        Return mDoc.Add(New DB.FamilyInstance(symbol, level, structuralType, New DB.LocationCurve(curve)))
+    Public Function NewFamilyInstance(curve As Curve, symbol As FamilySymbol, level As Level, structuralType As StructuralType) As FamilyInstance
+        Return Place(New LocationCurve With {.Curve = curve}, symbol, level, structuralType)
     End Function
-    Public Function NewFamilyInstance(location As DB.XYZ, symbol As DB.FamilySymbol, level As DB.Level, structuralType As DB.Structure.StructuralType) As DB.FamilyInstance
-        Return mDoc.Add(New DB.FamilyInstance(symbol, level, structuralType, New DB.LocationPoint With {.Point = location}))
+    Public Function NewFamilyInstance(location As XYZ, symbol As FamilySymbol, level As Level, structuralType As StructuralType) As FamilyInstance
+        Return Place(New LocationPoint With {.Point = location}, symbol, level, structuralType)
     End Function
-    Public Function NewFloor(profile As DB.CurveArray, floorType As DB.FloorType, level As DB.Level, structural As Boolean) As DB.Floor
-        Dim f As New DB.Floor With {.mTypeId = floorType.Id, .LevelId = level.Id}
-        For Each c As DB.Curve In profile
-            f.mPoints.AddRange({c.GetEndPoint(0), c.GetEndPoint(1)})
-        Next
-        Return mDoc.Add(f)
+    Private Function Place(location As Location, symbol As FamilySymbol, level As Level, structuralType As StructuralType) As FamilyInstance
+        Return mDoc.Add(New FamilyInstance With {.Location = location, .mTypeId = symbol.Id, .mCategory = symbol.mCategory, .LevelId = level.Id, .StructuralType = structuralType})
+    End Function
+    Public Function NewFloor(profile As CurveArray, floorType As FloorType, level As Level, structural As Boolean) As Floor
+        Dim floor As New Floor With {.mTypeId = floorType.Id, .LevelId = level.Id}
+        floor.mPoints.AddRange(profile.SelectMany(Function(c) {c.GetEndPoint(0), c.GetEndPoint(1)}))
+        Return mDoc.Add(floor)
     End Function
 End Class
 End Namespace

@@ -1,27 +1,24 @@
-' Stand-in for the Revit 2017 API's structure, application, UI and attribute parts: only the members
-' that WeldeLio, the host and the tests call, under Revit's names; not Autodesk's code. TaskDialog
-' writes to the console, the host's screen. Loads keep their forces in Revit's internal units.
+' Stand-in for the Revit 2017 API's structure, application and UI parts. TaskDialog writes to the console.
 Imports Autodesk.Revit.DB
 
 Namespace Autodesk.Revit.DB.Structure
 Public Enum StructuralType
-    NonStructural = 0
-    Beam = 1
-    Brace = 2
-    Column = 3
-    Footing = 4
+    Beam
+    Brace
+    Column
+    Footing
 End Enum
 
 Public Enum LoadNatureCategory
-    Dead = 0
-    Live = 1
+    Dead
+    Live
 End Enum
 
 Public Class LoadCase
     Inherits Element
     Public NatureCategory As LoadNatureCategory
     Public Shared Function Create(document As Document, name As String, nature As LoadNatureCategory) As LoadCase
-        Return document.Add(New LoadCase With {.mName = name, .NatureCategory = nature})
+        Return document.Add(New LoadCase With {.Name = name, .NatureCategory = nature})
     End Function
 End Class
 
@@ -39,14 +36,13 @@ Public Class LoadCombination
         Return mComponents
     End Function
     Public Shared Function Create(document As Document, name As String, components As IList(Of LoadComponent)) As LoadCombination
-        Return document.Add(New LoadCombination With {.mName = name, .mComponents = components})
+        Return document.Add(New LoadCombination With {.Name = name, .mComponents = components})
     End Function
 End Class
 
 Public Class LoadBase
     Inherits Element
     Public LoadCaseId As ElementId, Point, StartPoint, EndPoint, ForceVector, ForceVector1 As XYZ
-    ' A point load takes one point, a line load its two ends, an area load its corners.
     Public Shared Function Create(Of T As {LoadBase, New})(document As Document, points As XYZ(), force As XYZ, loadCaseId As ElementId) As T
         Dim load As New T With {.LoadCaseId = loadCaseId, .ForceVector = force, .ForceVector1 = force, .Point = points(0), .StartPoint = points(0), .EndPoint = points(1 Mod points.Length)}
         load.mPoints.AddRange(points)
@@ -85,12 +81,12 @@ End Namespace
 
 Namespace Autodesk.Revit.Attributes
 Public Enum TransactionMode
-    Manual = 1
-    [ReadOnly] = 2
+    Manual
+    [ReadOnly]
 End Enum
 
 Public Enum RegenerationOption
-    Manual = 1
+    Manual
 End Enum
 
 Public Class TransactionAttribute
@@ -108,12 +104,12 @@ End Namespace
 
 Namespace Autodesk.Revit.UI.Selection
 Public Class Selection
-    Private mIds As New List(Of ElementId)
+    Private mIds As ICollection(Of ElementId) = New List(Of ElementId)
     Public Function GetElementIds() As ICollection(Of ElementId)
-        Return New List(Of ElementId)(mIds)
+        Return mIds
     End Function
     Public Sub SetElementIds(elementIds As ICollection(Of ElementId))
-        mIds = New List(Of ElementId)(elementIds)
+        mIds = elementIds
     End Sub
 End Class
 End Namespace
