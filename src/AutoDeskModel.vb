@@ -109,7 +109,7 @@ End Class
 Public Module ModelFile
     Private ReadOnly HeaderNames As String() = {"Version", "IsRevitModelAvailable", "ModelAvailable", "IsUpdatingETABSModel", "SelectedObjectOnly", "ForceUnits", "ProjectName"}
 
-    ' VersionNo comes first: a file that does not start with 3 is not a model file.
+    ' A model file starts with VersionNo 3.
     Public Sub SaveAutoDeskModel(model As S_AutoDeskModel, fileNumber As Integer)
         FilePut(fileNumber, model.VersionNo)
         For Each name In HeaderNames

@@ -78,7 +78,7 @@ Public Class frmUpdate
     Protected Overrides Sub OnLoad(e As EventArgs)
         Dim rows As New List(Of Control)
         For Each frame In m_AutoDeskModel.Lines.Concat(m_AutoDeskModel.Arcs).GroupBy(Function(f) f.Kind & f.SectionName).Select(Function(g) g.First())
-            Dim box As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 300, .Tag = frame}, chosen As PairStrings = Nothing
+            Dim box As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 260, .Tag = frame}, chosen As PairStrings = Nothing
             box.Items.Add("(new type)")
             box.Items.AddRange(FrameTypes(frame.Kind, mAllElements).Select(Function(s) New PairStrings With {.First = s.FamilyName, .Second = s.Name}).ToArray())
             Choices(frame.Kind).TryGetValue(frame.SectionName, chosen)

@@ -1,5 +1,5 @@
 Public Class CommandTests
-    ' The sample project has 2 walls, a straight and a curved beam, a brace and 2 columns.
+    ' The sample's 2 columns are not counted.
     <Fact>
     Public Sub CountsWallsBeamsAndBracesButNotColumns()
         Dim screen As New StringWriter, console As TextWriter = System.Console.Out
@@ -14,9 +14,10 @@ Public Class CommandTests
     <InlineData("Export Update Model")>
     <InlineData("Import Update Revit")>
     Public Sub ModelCommandsStopAtTheLicenceRefusal(command As String)
-        File.Delete(GetTempPath() & "Sample.EXRlog")
+        Dim log = GetTempPath() & "Sample.EXRlog"
+        File.Delete(log)
         Assert.Equal(Result.Failed, WithFormsClosed(Function() RevitHost.Run(AddIn, command, RevitHost.SampleProject())))
-        Assert.False(File.Exists(GetTempPath() & "Sample.EXRlog"))
+        Assert.False(File.Exists(log))
     End Sub
 
     <Fact>
@@ -47,6 +48,7 @@ Public Class CommandTests
         Assert.Equal(10, model.Arcs(0).PM.Y, 6)
         Assert.Equal({False, True}, model.Floors.Select(Function(f) f.IsDeck))
         Assert.Equal("1.2*Dead + 1.6*Live", model.LoadCombos(0).Formula)
+        Assert.Equal("Sample", model.ProjectName)
         Assert.Equal(pointLoad, model.PointLoads(0).Fz, 4)
         Assert.Equal(lineLoad, model.LineLoads(0).Fz, 4)
     End Sub

@@ -20,7 +20,7 @@ Public Module TestSupport
         sForm.ShowDialog()
         ConvertForceUnitsToKipAndFt()
         Dim model As New S_AutoDeskModel With {.VersionNo = 3}, fileNumber = FreeFile()
-        model.SetRevitLevels(NumberRevitProjectLevels, RevitProjectLevels, 0, "")
+        model.SetRevitLevels(NumberRevitProjectLevels, RevitProjectLevels, 0, "Sample")
         For Each name In S_AutoDeskModel.TableNames.Skip(1)
             CallByName(model, "SetRevit" & name, CallType.Method, GetType(Globals).GetField("NumberRevitProject" & name).GetValue(Nothing), GetType(Globals).GetField("RevitProject" & name).GetValue(Nothing))
         Next

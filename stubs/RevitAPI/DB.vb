@@ -112,7 +112,7 @@ Public Class HostObjAttributes
         Document.Check()
         mStructure = layers
     End Sub
-    ' Revit's types come with its template; the host and the tests make them.
+    ' For the host and the tests: Revit's types come with its template.
     Public Shared Function Create(Of T As {HostObjAttributes, New})(document As Document, name As String, layers As CompoundStructure) As T
         Return document.Add(New T With {.Name = name, .mStructure = layers})
     End Function

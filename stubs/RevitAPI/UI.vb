@@ -67,7 +67,6 @@ Namespace Autodesk.Revit.ApplicationServices
 Public Enum LanguageType
     English_USA = 0
     German = 1
-    French = 3
 End Enum
 
 Public Class Application
