@@ -56,9 +56,13 @@ Public Class S_AutoDeskModel
 
     Public Sub Initialize()
         For Each name In TableNames
-            SetTable(name, Array.CreateInstance(GetType(S_AutoDeskModel).GetField(name).FieldType.GetElementType(), 0))
+            SetTable(name, NewTable(name, 0))
         Next
     End Sub
+
+    Public Shared Function NewTable(name As String, count As Integer) As Array
+        Return Array.CreateInstance(GetType(S_AutoDeskModel).GetField(name).FieldType.GetElementType(), count)
+    End Function
 
     Public Sub SetTable(name As String, table As Array)
         GetType(S_AutoDeskModel).GetField(name).SetValue(Me, table)
@@ -138,7 +142,7 @@ Public Module ModelFile
         For Each name In S_AutoDeskModel.TableNames
             Dim count As Integer
             FileGet(fileNumber, count)
-            Dim table As Array = Array.CreateInstance(GetType(S_AutoDeskModel).GetField(name).FieldType.GetElementType(), count)
+            Dim table As Array = S_AutoDeskModel.NewTable(name, count)
             For i As Integer = 0 To count - 1
                 Dim record As ValueType = table.GetValue(i)
                 FileGet(fileNumber, record)
