@@ -225,6 +225,8 @@ Public Class ExportNewModelCommand
             ' Succeeded is returned even after an error. The error reaches the user only through
             ' OverAllGlobalError.
             OverAllGlobalError(ex, "create new ETABS SAFE or SAP2000 model")
+            ' Closes the model file if saving it threw.
+            FileClose()
             CloseLogFile()
             WriteXMLElements()
             CloseXMLFile()

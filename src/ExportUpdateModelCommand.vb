@@ -217,6 +217,8 @@ Public Class ExportUpdateModelCommand
             ' Succeeded is returned even after an error. The error reaches the user only through
             ' OverAllGlobalError.
             OverAllGlobalError(ex, "update ETABS SAFE or SAP2000 model")
+            ' Closes the model file if saving it threw.
+            FileClose()
             CloseLogFile()
             WriteXMLElements()
             CloseXMLFile()

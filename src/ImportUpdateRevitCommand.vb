@@ -280,15 +280,15 @@ Public Class ImportUpdateRevitCommand
                 sForm.ShowDialog()
                 sForm.Dispose()
 
-                ' The group is committed before FormCancelled is checked. A cancel in the status
-                ' form still returns Cancelled, but the committed changes stay.
-                importTransGroup.Commit()
-                WrapUpEXRImport()
-
+                ' Disposed uncommitted, the group rolls back a cancelled import.
                 If FormCancelled Then
                     importTransGroup.Dispose()
+                    WrapUpEXRImport()
                     Return Result.Cancelled
                 End If
+
+                importTransGroup.Commit()
+                WrapUpEXRImport()
 
             End Using
 
