@@ -15,7 +15,7 @@ Public Module Globals
     Public RevitProjectPointLoads(), RevitProjectLineLoads(), RevitProjectAreaLoads() As RevitLoad
 
     Private Const ProductName As String = "ZenleLixXRevit"
-    ' Material classes in English (language 0) and German (1) Revit; the model file is English.
+    ' Material classes in English (0) and German (1) Revit; the model file is English.
     Private ReadOnly MaterialClasses As String()() = {New String() {"Concrete", "Steel"}, New String() {"Beton", "Stahl"}}
     Private mMaterialClasses As String()
     Private mLicenseServer As New LicenseServer, mLicensed As Boolean, mLicenseReason As String

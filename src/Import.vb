@@ -38,7 +38,7 @@ Public Module Import
     End Function
 
     Public Function FrameTypes(kind As Integer, Optional elements As ICollection(Of ElementId) = Nothing) As IEnumerable(Of FamilySymbol)
-        Return New FilteredElementCollector(pApplication.ActiveUIDocument.Document, elements).OfClass(GetType(FamilySymbol)).OfCategory(
+        Return New FilteredElementCollector(pApplication.ActiveUIDocument.Document, If(elements, GetAllElements(False))).OfClass(GetType(FamilySymbol)).OfCategory(
             If(kind = 1, BuiltInCategory.OST_StructuralColumns, BuiltInCategory.OST_StructuralFraming)).Cast(Of FamilySymbol)()
     End Function
 
@@ -149,7 +149,10 @@ Public Module Import
             For Each r In model.Floors
                 Dim type As FloorType = FindByName(GetType(FloorType), r.SectionName), level As Level = FindByName(GetType(Level), r.LevelName), z As Double = level.Elevation
                 Dim c As XYZ() = {New XYZ(r.X1, r.Y1, z), New XYZ(r.X2, r.Y1, z), New XYZ(r.X2, r.Y2, z), New XYZ(r.X1, r.Y2, z)}
-                Dim outline As New CurveArray From {Line.CreateBound(c(0), c(1)), Line.CreateBound(c(1), c(2)), Line.CreateBound(c(2), c(3)), Line.CreateBound(c(3), c(0))}
+                Dim outline As New CurveArray
+                For i As Integer = 0 To 3
+                    outline.Append(Line.CreateBound(c(i), c((i + 1) Mod 4)))
+                Next
                 Apply(r.RevitId, Nothing, elements, Sub(f As Floor) f.ChangeTypeId(type.Id), Function() doc.Create.NewFloor(outline, type, level, True))
             Next
             importTrans.Commit()

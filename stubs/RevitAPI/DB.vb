@@ -1,5 +1,5 @@
 ' Stand-in for the Revit 2017 API's database, in memory. Adding elements or changing types, parameters or
-' units outside a started Transaction throws; disposing a started transaction removes what it added.
+' units outside a started Transaction throws; rolling one back removes what it added.
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Structure
 
