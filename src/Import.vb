@@ -38,8 +38,8 @@ Public Module Import
     End Function
 
     Public Function FrameTypes(kind As Integer, Optional elements As ICollection(Of ElementId) = Nothing) As IEnumerable(Of FamilySymbol)
-        Return New FilteredElementCollector(pApplication.ActiveUIDocument.Document, If(elements, GetAllElements(False))).OfClass(GetType(FamilySymbol)).OfCategory(
-            If(kind = 1, BuiltInCategory.OST_StructuralColumns, BuiltInCategory.OST_StructuralFraming)).Cast(Of FamilySymbol)()
+        Return ElementsOf(GetType(FamilySymbol)).OfCategory(If(kind = 1, BuiltInCategory.OST_StructuralColumns, BuiltInCategory.OST_StructuralFraming)).
+            Cast(Of FamilySymbol)().Where(Function(s) elements Is Nothing OrElse elements.Contains(s.Id))
     End Function
 
     Public Function SelectedTypes(kind As Integer) As Choices
