@@ -22,15 +22,15 @@ Public Class CountWallsAndBracesCommand
 
     End Function
 
-    Private Function CountWalls(ByVal m_revit As UIDocument) As Boolean
-        TaskDialog.Show("Count Walls", "Walls: " & New FilteredElementCollector(m_revit.Document).OfClass(GetType(Wall)).GetElementCount())
+    Private Function CountWalls(ByVal uiDoc As UIDocument) As Boolean
+        TaskDialog.Show("Count Walls", "Walls: " & New FilteredElementCollector(uiDoc.Document).OfClass(GetType(Wall)).GetElementCount())
         Return True
     End Function
 
-    Private Function CountBeamsAndBraces(ByVal m_revit As UIDocument) As Boolean
+    Private Function CountBeamsAndBraces(ByVal uiDoc As UIDocument) As Boolean
         ' Both are framing instances, told apart by their structural type.
         Dim beams As Integer = 0, braces As Integer = 0
-        For Each instance As FamilyInstance In New FilteredElementCollector(m_revit.Document).OfClass(GetType(FamilyInstance))
+        For Each instance As FamilyInstance In New FilteredElementCollector(uiDoc.Document).OfClass(GetType(FamilyInstance))
             If instance.StructuralType = StructuralType.Beam Then beams += 1
             If instance.StructuralType = StructuralType.Brace Then braces += 1
         Next
