@@ -128,11 +128,11 @@ Public Module Import
             For Each r In model.Grids
                 Apply(Of Grid)(r.RevitId, r.Name, elements, Nothing, Function() Grid.Create(doc, Line.CreateBound(New XYZ(r.X1, r.Y1, 0), New XYZ(r.X2, r.Y2, 0))))
             Next
+            Dim levels = ElementsOf(GetType(Level)).Cast(Of Level)().OrderBy(Function(l) l.Elevation).ToList()
             For Each r In model.Lines.Concat(model.Arcs).Where(Function(f) ImportFrames AndAlso SelectedTypes(f.Kind).ContainsKey(f.SectionName))
                 Dim symbol As FamilySymbol = FrameTypes(r.Kind).First(AddressOf SelectedTypes(r.Kind)(r.SectionName).IsOf)
                 Dim curve As Curve = If(model.Arcs.Contains(r), Arc.Create(ToXYZ(r.P1), ToXYZ(r.P2), ToXYZ(r.PM)), Line.CreateBound(ToXYZ(r.P1), ToXYZ(r.P2)))
                 ' The highest level at or below the frame's lower end, else the lowest.
-                Dim levels = ElementsOf(GetType(Level)).Cast(Of Level)().OrderBy(Function(l) l.Elevation)
                 Dim level As Level = If(levels.LastOrDefault(Function(l) l.Elevation <= Math.Min(r.P1.Z, r.P2.Z) + 0.001), levels.First())
                 Apply(r.RevitId, Nothing, elements, Sub(f As FamilyInstance) Move(f, curve, symbol.Id),
                       Function() doc.Create.NewFamilyInstance(curve, symbol, level, {StructuralType.Column, StructuralType.Beam, StructuralType.Brace, StructuralType.Beam}(r.Kind - 1)))
